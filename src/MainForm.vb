@@ -53,6 +53,13 @@ Public Class MainForm
         GetNextTag = iCtr.ToString("D4") + ":"
     End Function
 
+    '-------------------------------------------------------------
+    'Send a tagged message to the panel
+    '-------------------------------------------------------------
+    Private Sub Send(text As String)
+        If (bCrippleCommunications = False) Then TcpSender.Send(GetNextTag() & text)
+    End Sub
+
     Private Sub MainForm_Activated(sender As System.Object, e As System.EventArgs) Handles Me.Activated
     End Sub
 
@@ -88,6 +95,48 @@ Public Class MainForm
     End Sub
 
     Private Sub rcvError(msg As String) Handles TcpSender.Sock_Error
+        LogText("***** " + msg)
+    End Sub
+
+    '-------------------------------------------------------------
+    'Keys come from the panel
+    '-------------------------------------------------------------
+    Private Sub PanelEvents(msg As String) Handles TcpSender.DatagramNotify
+        Try
+            LogText(msg)
+
+            If (msg = "STOP") Then
+                PcdSide.MsgStop()
+            ElseIf (msg = "CONTINUE") Then
+                PcdSide.MsgContinue()
+            ElseIf (msg = "CANCEL") Then
+                PcdSide.MsgCancel()
+            ElseIf (msg = "DONE") Then
+                PcdSide.MsgDone()
+            ElseIf (msg = "DEL") Then
+                PcdSide.MsgDel()
+            ElseIf (msg = "CLP") Then
+                PcdSide.MsgClp()
+            ElseIf (msg = "ROTATE") Then
+                Dim a, b As Double
+                ABAngles.GetAB(a, b)
+                PcdSide.RotateProbe(a, b)
+                ABAngles.SelectAB("N")
+            ElseIf (msg.StartsWith("SELECTAB:")) Then
+                lAngleSelectTime = (DateTime.Now.Ticks / 10000)
+                ABAngles.SelectAB(msg.Substring(9))
+                Send("UPDATEAB:" + ABAngles.GetAB())
+            ElseIf (msg.StartsWith("INCREMENT:")) Then
+                ABAngles.Increment(msg.Substring(10))
+                Send("UPDATEAB:" + ABAngles.GetAB())
+            ElseIf (msg.StartsWith("DECREMENT:")) Then
+                ABAngles.Decrement(msg.Substring(10))
+                Send("UPDATEAB:" + ABAngles.GetAB())
+            End If
+
+        Catch ex As Exception
+            LogText("***** " + ex.Message)
+        End Try
     End Sub
 
     Private Sub MainForm_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

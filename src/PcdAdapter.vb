@@ -171,7 +171,7 @@ Public Class PcdAdapter
   End Sub
 
   '***************************************************************************** FT Panel NOTIFY
-  Public Sub FtPanelNotify(ByVal part As pcdlrn_ujb.PartProgram, ByVal dialogId As Integer, ByVal hWnd As Integer, ByVal msg As String, ByVal bt1 As Integer, ByVal bt2 As Integer, ByVal bt3 As Integer, ByVal bt4 As Integer, ByVal bt0 As Integer)
+  Public Sub FtPanelNotify(ByVal part As pcdlrn_ujb.PartProgram, ByVal dialogId As Integer, ByVal hWnd As Integer, ByVal msg As String, ByVal bt1 As Integer, ByVal bt2 As Integer, ByVal bt3 As Integer, ByVal bt4 As Integer, ByVal bt0 As Integer) Handles AppEvents.PanelNotify
 
 
     ' Only dialog 0 is forwarded to the panel.
@@ -185,13 +185,13 @@ Public Class PcdAdapter
   End Sub
   '*********************************************************************************** EVENT HANDLERS
   'EXECUTION DIALOG ERROR & EXECUTION DIALOG STATUS
-  Public Sub ErrorUpdated2(ByVal msg As String)
+  Public Sub ErrorUpdated2(ByVal msg As String) Handles AppEvents.ExecuteDialogError
 
     swDebugger.Send("PCD_Event: ExecuteDialogError:" + msg)
 
     RaiseEvent PCDNotify("!" + msg)
   End Sub
-  Public Sub MessageUpdated2(ByVal msg As String)
+  Public Sub MessageUpdated2(ByVal msg As String) Handles AppEvents.ExecuteDialogStatus
 
     swDebugger.Send("PCD_Event: ExecuteDialogStatus:" + msg)
 
@@ -199,7 +199,7 @@ Public Class PcdAdapter
   End Sub
 
   '*************************************************** HANDLES READOUT CHANGE
-  Private Sub DROEvent(ByVal x As Double, ByVal y As Double, ByVal z As Double)
+  Private Sub DROEvent(ByVal x As Double, ByVal y As Double, ByVal z As Double) Handles MyMachine.ReadoutChanged
     Static prevX, prevY, prevZ As Double
 
     ' Deadband of 0.01 on each axis. A move from 10.000 to 10.005 is not sent. The stored previous
@@ -221,14 +221,14 @@ Public Class PcdAdapter
     End If
   End Sub
 
-  Private Sub going_exec()
+  Private Sub going_exec() Handles AppEvents.OnStartExecution
 
     swDebugger.Send("PCD_Event: OnStartExecution")
 
     bInExecute = True
     RaiseEvent PCDNotify("EXECUTE")
   End Sub
-  Private Sub going_man()
+  Private Sub going_man() Handles AppEvents.OnEndExecution
 
     swDebugger.Send("PCD_Event: OnEndExecution")
 
@@ -236,7 +236,7 @@ Public Class PcdAdapter
     RaiseEvent PCDNotify("LEARN")
     RequestRefresh()
   End Sub
-  Public Sub ProgClosed(ByVal P As PartProgram)
+  Public Sub ProgClosed(ByVal P As PartProgram) Handles AppEvents.ProgramClosed
     Dim n As Integer = MyPCDMIS.partPrograms.count
 
     swDebugger.Send("PCD_Event: Program Closed")
@@ -253,7 +253,7 @@ Public Class PcdAdapter
 
   End Sub
 
-  Public Sub StatusEvent(ByVal strNewStatus As String)
+  Public Sub StatusEvent(ByVal strNewStatus As String) Handles AppEvents.UpdateStatusMessage
 
     swDebugger.Send("PCD_Event: UpdateStatusMessage:" + strNewStatus)
 
@@ -385,9 +385,9 @@ Public Class PcdAdapter
         End Try
       End If
 
+      bInner = False
     End If
 
-    bInner = False
   End Sub
   Private Shared Function fformat(ByVal d As Double) As String
     ' Right-aligned in 9 characters, so 12.5 becomes "   12.500".
@@ -404,7 +404,7 @@ Public Class PcdAdapter
     End If
     AppEvents = Nothing
     MyPCDMIS = Nothing
-    MyPartProgram = Nothing
+    ResetPartPointers()
     bPcdOk = False
     WaitForWakeupFlag = True
 

@@ -69,7 +69,28 @@ Partial Public Class TCP_Com
   End Sub
 
   Private Sub udp_send(ByVal Host As String, ByVal Port As Integer, ByVal Data As String)
+    Using udp As New UdpClient()
+      Dim byteData As Byte() = ASCII.GetBytes(Data)
+      udp.Send(byteData, byteData.Length, Host, Port)
+    End Using
+  End Sub
 
+  ' Raises DatagramNotify once for each NUL-ended message, until the stream ends or fails.
+  Private Sub GetTdpData()
+    Dim message As String = ""
+    Try
+      Dim b As Integer = stream.ReadByte()
+      Do Until b < 0
+        If b = 0 Then
+          RaiseEvent DatagramNotify(message)
+          message = ""
+        Else
+          message &= Chr(b)
+        End If
+        b = stream.ReadByte()
+      Loop
+    Catch
+    End Try
   End Sub
 
 End Class

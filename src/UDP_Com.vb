@@ -59,7 +59,9 @@ Public Class UDP_Com
 
     Public Sub Close()
         ' The receive loop does not filter this marker, so it reaches DatagramNotify like any
-        ' other text.
+        ' other text. Send may have connected the socket to the remote end; connecting again sends
+        ' the marker to this instance's own port, not to the peer.
+        bConnected = False
         udp_send("127.0.0.1", LocalPort, SpecificCloseMsg)
         ' This short pause gives the receive thread time to take the marker before the socket is
         ' closed.
@@ -91,14 +93,19 @@ Public Class UDP_Com
         Dim groupEP As New System.Net.IPEndPoint(IPAddress.Any, LocalPort)
         Dim bytesRead() As Byte
 
-        Do While True
-            ' Receive blocks until a datagram arrives and overwrites groupEP with the sender's
-            ' endpoint.
-            bytesRead = Udp_Client.Receive(groupEP)
-            ' Handlers run on this background thread, so Windows Forms code must marshal to the UI
-            ' thread.
-            RaiseEvent DatagramNotify(ASCII.GetString(bytesRead))
-        Loop
+        ' The thread ends when Receive fails: once the socket is closed, or once the peer's port is
+        ' gone ("Connection refused").
+        Try
+            Do While True
+                ' Receive blocks until a datagram arrives and overwrites groupEP with the sender's
+                ' endpoint.
+                bytesRead = Udp_Client.Receive(groupEP)
+                ' Handlers run on this background thread, so Windows Forms code must marshal to the UI
+                ' thread.
+                RaiseEvent DatagramNotify(ASCII.GetString(bytesRead))
+            Loop
+        Catch
+        End Try
     End Sub
 
 End Class

@@ -402,10 +402,7 @@ Public Class PcdAdapter
     If bPcdOk = True Then
       RaiseEvent PCDNotify("PCD_OFF")
     End If
-    AppEvents = Nothing
-    MyPCDMIS = Nothing
-    ResetPartPointers()
-    bPcdOk = False
+    ResetAllPcdPointers()
     WaitForWakeupFlag = True
 
   End Sub

@@ -275,12 +275,13 @@ Public Class PcdAdapter
 
     ' Blocks overlapping ticks. A tick can sleep for many seconds, and the timer keeps raising
     ' Elapsed in the meantime.
-    Static bInner As Boolean = False
+    Static bInner As Integer = 0
     Static cheat As Integer = 0
 
 
-    If bInner = False Then
-      bInner = True
+    If Threading.Interlocked.CompareExchange(bInner, 1, 0) = 0 Then
+      ' Cleared in Finally, so a tick that fails (PC-DMIS gone mid-tick) does not stop the loop.
+      Try
 
       If IsPcdRunning() = True Then
 
@@ -385,7 +386,9 @@ Public Class PcdAdapter
         End Try
       End If
 
-      bInner = False
+      Finally
+        bInner = 0
+      End Try
     End If
 
   End Sub
@@ -402,7 +405,11 @@ Public Class PcdAdapter
     If bPcdOk = True Then
       RaiseEvent PCDNotify("PCD_OFF")
     End If
-    ResetAllPcdPointers()
+    ResetPartPointers()
+    AppEvents = Nothing
+    MyPCDMIS = Nothing
+    MyPartProgram = Nothing
+    bPcdOk = False
     WaitForWakeupFlag = True
 
   End Sub

@@ -67,9 +67,9 @@ Public Class UDP_Com
         ' closed.
         Thread.Sleep(30)
 
-        Udp_Client.Close()
+        Udp_Client?.Close()
         bRunning = False
-        thdTcp.Abort()
+        thdTcp?.Abort()
     End Sub
 
     Private Sub udp_send(ByVal Host As String, ByVal Port As Integer, ByVal Data As String)
@@ -85,6 +85,7 @@ Public Class UDP_Com
                 Udp_Client.Send(byteData, byteData.Length)
 
             Catch ex As Exception
+                RaiseEvent Sock_Error(ex.ToString)
             End Try
         End If
     End Sub

@@ -9,6 +9,7 @@ Public Class UdpComTests
             run.WaitFor("second closed")
             Assert.Contains("second got to second", run.Lines)
             Assert.Contains("first got to first", run.Lines)
+            Assert.Contains("third failed to open", run.Lines)
             Assert.DoesNotContain("second got *#*CloseMe*#*", run.Lines.TakeWhile(Function(l) l <> "first closed"))
         End Using
     End Sub
@@ -20,6 +21,11 @@ Public Class UdpComTests
         AddHandler second.DatagramNotify, Sub(m) Console.WriteLine("second got " & m)
         first.Open()
         second.Open()
+        ' A third on a port beyond 65535 cannot open, and is closed all the same.
+        Dim third As New UjbBridge.UDP_Com(65536, "127.0.0.1", 2302)
+        AddHandler third.Sock_Error, Sub(m) Console.WriteLine("third failed to open")
+        third.Open()
+        third.Close()
         first.Send("to second")
         second.Send("to first")
         Threading.Thread.Sleep(200)

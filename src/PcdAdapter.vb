@@ -405,11 +405,7 @@ Public Class PcdAdapter
     If bPcdOk = True Then
       RaiseEvent PCDNotify("PCD_OFF")
     End If
-    ResetPartPointers()
-    AppEvents = Nothing
-    MyPCDMIS = Nothing
-    MyPartProgram = Nothing
-    bPcdOk = False
+    ResetAllPcdPointers()
     WaitForWakeupFlag = True
 
   End Sub

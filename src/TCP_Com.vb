@@ -39,7 +39,7 @@ Partial Public Class TCP_Com
       tcpClient = tcp_Listener.AcceptTcpClient()
       stream = tcpClient.GetStream()
 
-      thdTcp = New Thread(AddressOf GetTdpData)
+      thdTcp = New Thread(AddressOf GetTcpData)
       thdTcp.Start()
 
       bRunning = True : bConnected = False
@@ -76,7 +76,7 @@ Partial Public Class TCP_Com
   End Sub
 
   ' Raises DatagramNotify once for each NUL-ended message, until the stream ends or fails.
-  Private Sub GetTdpData()
+  Private Sub GetTcpData()
     Dim message As String = ""
     Try
       Dim b As Integer = stream.ReadByte()

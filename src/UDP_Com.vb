@@ -22,7 +22,7 @@ Public Class UDP_Com
 
     Private Udp_Client As System.Net.Sockets.UdpClient
 
-    Private thdTcp As Thread
+    Private thdUdp As Thread
 
     Private bRunning As Boolean
     Private bConnected As Boolean
@@ -42,8 +42,8 @@ Public Class UDP_Com
     Public Sub Open()
         Try
             Udp_Client = New UdpClient(LocalPort)
-            thdTcp = New Threading.Thread(AddressOf GetUdpData)
-            thdTcp.Start()
+            thdUdp = New Threading.Thread(AddressOf GetUdpData)
+            thdUdp.Start()
             ' udp_send drops every message while bRunning is False, so nothing is sent before Open
             ' succeeds or after Close.
             bRunning = True
@@ -69,7 +69,7 @@ Public Class UDP_Com
 
         Udp_Client?.Close()
         bRunning = False
-        thdTcp?.Abort()
+        thdUdp?.Abort()
     End Sub
 
     Private Sub udp_send(ByVal Host As String, ByVal Port As Integer, ByVal Data As String)

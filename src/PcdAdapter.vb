@@ -185,13 +185,13 @@ Public Class PcdAdapter
   End Sub
   '*********************************************************************************** EVENT HANDLERS
   'EXECUTION DIALOG ERROR & EXECUTION DIALOG STATUS
-  Public Sub ErrorUpdated2(ByVal msg As String) Handles AppEvents.ExecuteDialogError
+  Public Sub ErrorUpdated(ByVal msg As String) Handles AppEvents.ExecuteDialogError
 
     swDebugger.Send("PCD_Event: ExecuteDialogError:" + msg)
 
     RaiseEvent PCDNotify("!" + msg)
   End Sub
-  Public Sub MessageUpdated2(ByVal msg As String) Handles AppEvents.ExecuteDialogStatus
+  Public Sub MessageUpdated(ByVal msg As String) Handles AppEvents.ExecuteDialogStatus
 
     swDebugger.Send("PCD_Event: ExecuteDialogStatus:" + msg)
 
@@ -276,7 +276,7 @@ Public Class PcdAdapter
     ' Blocks overlapping ticks. A tick can sleep for many seconds, and the timer keeps raising
     ' Elapsed in the meantime.
     Static bInner As Integer = 0
-    Static cheat As Integer = 0
+    Static angleChangeTicks As Integer = 0
 
 
     If Threading.Interlocked.CompareExchange(bInner, 1, 0) = 0 Then
@@ -354,11 +354,11 @@ Public Class PcdAdapter
           If AAngle <> PreviousAAngle Or BAngle <> PreviousBAngle Or bRefresh = True Then
             ' An angle change is sent only on the sixth tick that sees it. With a 1000 ms loop
             ' that is about 6 s. A refresh sets 6, which sends at once.
-            If bRefresh = True Then cheat = 6
-            If cheat < 5 Then
-              cheat += 1
+            If bRefresh = True Then angleChangeTicks = 6
+            If angleChangeTicks < 5 Then
+              angleChangeTicks += 1
             Else
-              cheat = 0
+              angleChangeTicks = 0
               PreviousAAngle = AAngle
               PreviousBAngle = BAngle
 

@@ -66,11 +66,8 @@ Public Class MainForm
     Dim bCrippleCommunications As Boolean = False
 
     Private Sub MainForm_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
-        Dim f As DebugWriter
-
         'Create a Debugging Object
-        f = New DebugWriter("")
-        swDebugger = f
+        swDebugger = New DebugWriter("")
 
         'Load the Version
         strVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
@@ -175,13 +172,9 @@ Public Class MainForm
     '-------------------------------------------------------------
     Private Sub PcdEvents(msg As String) Handles PcdSide.PCDNotify
 
-        Static TimeOfDay As DateTime = DateTime.Now
-        Static PrevEventTime As Long = 0
         Dim strRawMsg As String
-        Dim strMsg As String
         Dim strDecode As String
         Dim s0 As String
-        Dim s1 As String
 
         'If the message is the same as the last one, don't bother
         If (msg = PreviousMessage) Then
@@ -195,7 +188,6 @@ Public Class MainForm
         strRawMsg = msg.Substring(1)            'extract the message string
         strDecode = Mid(msg, 1, 1)              'extract the first charactor
         s0 = ""
-        s1 = ""
         Static bMessageSent As Boolean = False
 
         ' STARTED goes out once, on the first event that is not a duplicate.
@@ -207,9 +199,6 @@ Public Class MainForm
         Try
             'Log the event
             LogText(msg)
-
-            'Send the Core Message to the Upper PCDApp
-            Dim msgStartChar As String = Mid(msg, 1, 1)
 
             'Handle the event
             If (msg = "PCD_ON") Then
@@ -245,7 +234,6 @@ Public Class MainForm
             ElseIf (strDecode = "X") Then
                 'We've received readouts
                 Send("BANNER1:" + msg)
-                PrevEventTime = DateTime.Now.Ticks
                 Return
             ElseIf (msg = "EXECUTE") Then
                 ' Clearing the A/B selection also stops the 10 s selection timeout in
@@ -323,8 +311,7 @@ Public Class MainForm
         Catch ex As Exception
             ' Any failure, including an unparsable angle, is only logged with a "*****" prefix and
             ' the event is dropped.
-            Dim sMsg = ex.Message
-            LogText("***** " + sMsg)
+            LogText("***** " + ex.Message)
         End Try
 
     End Sub
@@ -421,10 +408,8 @@ Public Class MainForm
 
     '-------------------------------------------------------------
     Private Sub Button1_Click(sender As System.Object, e As System.EventArgs) Handles Button1.Click
-        Dim lNow As Long = (DateTime.Now.Ticks / 10000)
-
         ' Selects B and starts the 10 s timeout checked in tmrReadouts_Tick.
-        lAngleSelectTime = lNow
+        lAngleSelectTime = (DateTime.Now.Ticks / 10000)
         ABAngles.SelectAB("B")
     End Sub
 

@@ -148,7 +148,6 @@ Public Class PcdAdapter
     Dim rtnAB As pcdlrn_ujb.VariableArray
     Dim params As pcdlrn_ujb.VariableArray
     Dim rtns As pcdlrn_ujb.VariableArray
-    Dim lngResult As Long = 0
     Dim nParams As Integer = 2
     Dim cmdNum As Integer
 
@@ -339,7 +338,7 @@ Public Class PcdAdapter
 
         Try
 
-          Dim temp, strA, strB As String
+          Dim temp As String
 
 
           DRO = MyPartProgram.GetReadoutWindow(1)
@@ -380,9 +379,7 @@ Public Class PcdAdapter
           ' Reached only after a successful read. On an exception the refresh request stays
           ' pending.
           ResetRefresh()
-        Catch ex As Exception
-
-          Dim sError = ex.Message
+        Catch
         End Try
       End If
 
@@ -414,14 +411,12 @@ Public Class PcdAdapter
   '****************************************************************************** LOCK on PCDLRN
   Private Function IsPcdRunning() As Boolean
 
-    Static i As Integer = 0
     Static c As Integer = 0
     ' More than one instance of the PCD LRN...?
     Dim myProcess = System.Diagnostics.Process.GetProcessesByName("PCDLRN")
 
     ' An invisible main window must be seen three times, 5 s apart, before PCD_CLOSED is raised.
     If bPCD_Already_Running AndAlso myProcess.Length > 0 AndAlso Not CBool(IsWindowVisible(myProcess(0).MainWindowHandle)) Then
-      i = 0
       Threading.Thread.Sleep(5000)
 
       myProcess = System.Diagnostics.Process.GetProcessesByName("PCDLRN")
@@ -451,11 +446,9 @@ Public Class PcdAdapter
         If Not bPCD_Already_Running Then
           RaiseEvent PCDNotify("PCD_NOPP")
         End If
-        i = 0
         bPCD_Already_Running = True
       End If
     Else
-      i = 0
       c = 0
       bPCD_Already_Running = False
     End If

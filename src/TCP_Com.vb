@@ -29,11 +29,8 @@ Partial Public Class TCP_Com
   Public Sub Open()
     Try
 
-      Dim cmdPort As Integer = 13000
-      Dim hostadd As IPAddress
-      hostadd = IPAddress.Parse(RemoteAddress)
       ' The listener binds to RemoteAddress, so that value must be an address of this machine.
-      tcp_Listener = New TcpListener(hostadd, LocalPort)
+      tcp_Listener = New TcpListener(IPAddress.Parse(RemoteAddress), LocalPort)
       tcp_Listener.Start()
       ' Blocks until the panel connects. Only one client is accepted.
       tcpClient = tcp_Listener.AcceptTcpClient()
@@ -51,10 +48,8 @@ Partial Public Class TCP_Com
 
   Public Sub Send(ByVal what As String)
     ' Each message is ASCII and ends with a NUL byte. Characters outside ASCII are sent as "?".
-    Dim myWriteBuffer As String = what & Chr(0)
-    Dim str() As Byte = ASCII.GetBytes(myWriteBuffer)
-    Dim n As Integer = str.Length
-    stream.Write(str, 0, n)
+    Dim str() As Byte = ASCII.GetBytes(what & Chr(0))
+    stream.Write(str, 0, str.Length)
   End Sub
 
   Public Sub Close()
